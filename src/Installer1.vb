@@ -1,0 +1,8 @@
+Imports System.Configuration.Install
+''' <summary>
+''' Installed to run as NetworkService, so no username or password is stored.
+''' </summary>
+Public Class Installer1
+
+
+End Class

@@ -61,14 +61,17 @@ Module Procedures
         Return Keys.All(Function(Key) CStr(Row(Key)) = CStr(P("@" & Key)))
     End Function
 
-    ''' <summary>@StartDateTime and @EndDateTime arrive as text such as "2021/06/01 00:02:00"; both bounds count.</summary>
-    Function Within(ByVal Time As DateTime, ByVal P As Dictionary(Of String, Object)) As Boolean
-        Return Time >= DateTime.Parse(P("@StartDateTime"), Globalization.CultureInfo.InvariantCulture) AndAlso Time <= DateTime.Parse(P("@EndDateTime"), Globalization.CultureInfo.InvariantCulture)
+    ''' <summary>The window of @StartDateTime and @EndDateTime, which arrive as text such as "2021/06/01 00:02:00"; both bounds count.</summary>
+    Function Window(ByVal P As Dictionary(Of String, Object)) As Func(Of DateTime, Boolean)
+        Dim First As DateTime = DateTime.Parse(P("@StartDateTime"), Globalization.CultureInfo.InvariantCulture)
+        Dim Last As DateTime = DateTime.Parse(P("@EndDateTime"), Globalization.CultureInfo.InvariantCulture)
+        Return Function(Time) Time >= First AndAlso Time <= Last
     End Function
 
     ''' <summary>The station's reports of one type inside the window, oldest first.</summary>
     Function Reports(ByVal ReportType As String, ByVal P As Dictionary(Of String, Object)) As DataTable
-        Return Answer("tblReports", Function(R) Matches(R, P, "WMOCode") AndAlso R("ReportType") = ReportType AndAlso Within(R("ReportDateTime"), P), "ReportDateTime", "ReportID", "WMOCode", "ReportDateTime", "ReportContent")
+        Dim Within As Func(Of DateTime, Boolean) = Window(P)
+        Return Answer("tblReports", Function(R) Matches(R, P, "WMOCode") AndAlso R("ReportType") = ReportType AndAlso Within(R("ReportDateTime")), "ReportDateTime", "ReportID", "WMOCode", "ReportDateTime", "ReportContent")
     End Function
 
     ''' <summary>
@@ -79,12 +82,13 @@ Module Procedures
         Dim Result As New DataTable
         Result.PrimaryKey = {Result.Columns.Add("DateTimes", GetType(DateTime))}
         Dim Names As New Dictionary(Of String, String)
+        Dim Within As Func(Of DateTime, Boolean) = Window(P)
         For Each Sensor As DataRow In Answer("tblSensors", Function(R) Matches(R, P, "WMOCode") AndAlso Not R("IsVirtual"), "SensorID").Rows
             Names(CStr(Sensor("SensorID"))) = Sensor("SensorName")
             Result.Columns.Add(Sensor("SensorName"), Data.Tables("tblSamplings").Columns("Value").DataType)
         Next
         For Each Sample As DataRow In Data.Tables("tblSamplings").Rows
-            If Matches(Sample, P, "WMOCode") AndAlso Names.ContainsKey(CStr(Sample("SensorID"))) AndAlso Within(Sample("SampleDateTime"), P) Then
+            If Matches(Sample, P, "WMOCode") AndAlso Names.ContainsKey(CStr(Sample("SensorID"))) AndAlso Within(Sample("SampleDateTime")) Then
                 Dim Row As DataRow = Result.Rows.Find(Sample("SampleDateTime"))
                 If Row Is Nothing Then Row = Result.Rows.Add(Sample("SampleDateTime"))
                 Row(Names(CStr(Sample("SensorID")))) = Sample("Value")

@@ -225,17 +225,18 @@ Module TdsServer
             W.Write(CByte(&HD1))
             For Each Column As DataColumn In Table.Columns
                 Dim Value As Object = Row(Column)
+                Dim IsText As Boolean = TypeInfo(Column.DataType)(0) = &HE7
                 Dim Data() As Byte = Nothing
                 Select Case True
                     Case IsDBNull(Value)
+                    Case IsText : Data = Encoding.Unicode.GetBytes(CStr(Value))
                     Case Column.DataType Is GetType(Boolean) : Data = New Byte() {If(Value, 1, 0)}
                     Case Column.DataType Is GetType(DateTime)
                         Dim Time As DateTime = Value
                         Data = BitConverter.GetBytes(CInt((Time.Date - New DateTime(1900, 1, 1)).TotalDays)).Concat(BitConverter.GetBytes(CInt(Time.TimeOfDay.TotalMilliseconds * 3 / 10))).ToArray()
-                    Case TypeInfo(Column.DataType)(0) = &HE7 : Data = Encoding.Unicode.GetBytes(CStr(Value))
                     Case Else : Data = BitConverter.GetBytes(Value)
                 End Select
-                If TypeInfo(Column.DataType)(0) = &HE7 Then
+                If IsText Then
                     W.Write(CUShort(If(Data Is Nothing, &HFFFF, Data.Length)))
                 Else
                     W.Write(CByte(If(Data Is Nothing, 0, Data.Length)))

@@ -25,6 +25,7 @@ Public Class DCS_FTP_Service
     Private WithEvents tmrFTPFile As New Timers.Timer
     Private WithEvents tmrFTPReportFile As New Timers.Timer
     Public busy_logfile As Boolean = False
+    Private ReadOnly LogLock As New Object
     Public tblSensors_Main_Ref As DataTable
     Public tblREPORTs_Ref As DataTable
     Public log_count As Long = 0
@@ -35,8 +36,8 @@ Public Class DCS_FTP_Service
     Private ServerIP As String
     Private ServerPort As String
     ''' <summary>
-    ''' Shared by every timer handler; each handler reloads it from the database before looping over
-    ''' stations.
+    ''' The timer handlers run on pool threads at the same time, so each loads the stations into a
+    ''' local table of this name instead.
     ''' </summary>
     Dim tblstation As New DataTable
     Private components As System.ComponentModel.IContainer
@@ -100,7 +101,7 @@ Public Class DCS_FTP_Service
         ' Open-and-close only checks that the database is reachable. On failure no files are
         ' generated or uploaded this time and the pass is retried on the next tick.
         Try
-            WriteLogs("Opening DB Connection for test..." & DatabaseLayer.ConnectionString, "Debug")
+            WriteLogs("Opening DB Connection for test..." & DatabaseLayer.ServerName, "Debug")
             Me.DatabaseLayer.Connection_Open()
             WriteLogs("DB Connection has been opend.", "Debug")
         Catch ex As Exception
@@ -117,11 +118,9 @@ Public Class DCS_FTP_Service
         Dim TableFileFullPath As String = ""
         Dim DateTimesFile As String = ""
         Dim GeneratedFileName As String = ""
+        Dim tblstation As New DataTable
         Try
             Me.DatabaseLayer.GetStationInfo_Load(tblstation)
-            ' The conversion of this literal uses the thread culture set above. It is replaced
-            ' only when a generated-file record exists.
-            Dim LastDateTime As DateTime = "2021/06/01 00:00:00"
             For jInx As Int32 = 0 To tblstation.Rows.Count - 1
                 WriteLogs("----------------------------------------------------------------------", "debug")
                 WriteLogs("WMOCode:" & tblstation.Rows(jInx)("WMOCode"), "Info")
@@ -134,6 +133,9 @@ Public Class DCS_FTP_Service
                     ' Option Compare Text makes this and the other string = tests
                     ' case-insensitive, so "logs" also matches.
                     If tblTrans.Rows(ijnx)("DataType") = "Logs" Then
+                        ' The conversion of this literal uses the thread culture set above. It is
+                        ' replaced only when a generated-file record exists.
+                        Dim LastDateTime As DateTime = "2021/06/01 00:00:00"
                         Dim dtblGeneratedFile As New DataTable
                         Me.DatabaseLayer.usp_Get_tblGeneratedFile(dtblGeneratedFile, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"))
                         If dtblGeneratedFile.Rows.Count > 0 Then
@@ -179,12 +181,10 @@ Public Class DCS_FTP_Service
                                         Dim LFields As String = ""
                                         ' Column 0 is left out here and in the body; the station
                                         ' code and timestamp are written as the first two fields
-                                        ' instead. Every field is padded to 25 characters. Space
-                                        ' raises an ArgumentException for a negative count, so a
-                                        ' name or value longer than 25 characters ends the rest of
-                                        ' this transmission's rows.
+                                        ' instead. Every field is padded to 25 characters; a name
+                                        ' or value longer than that is written whole, unpadded.
                                         For LInx As Int32 = 1 To tblsample.Columns.Count - 1
-                                            LFields = LFields & tblsample.Columns(LInx).ColumnName.ToString() & Space(25 - Len(tblsample.Columns(LInx).ColumnName.ToString()))
+                                            LFields = LFields & tblsample.Columns(LInx).ColumnName.ToString() & Space(Math.Max(0, 25 - Len(tblsample.Columns(LInx).ColumnName.ToString())))
                                         Next
                                         ' 7 + 18 and 9 + 16 make the first two header fields 25
                                         ' characters each, matching the data columns.
@@ -202,7 +202,7 @@ Public Class DCS_FTP_Service
                                     HeaderLine = ""
                                     Dim BodyLine As String = ""
                                     For KInx2 As Int32 = 1 To tblsample.Columns.Count - 1
-                                        BodyLine = BodyLine & tblsample.Rows(kInx)(KInx2).ToString() & Space(25 - Len(Trim(tblsample.Rows(kInx)(KInx2).ToString())))
+                                        BodyLine = BodyLine & tblsample.Rows(kInx)(KInx2).ToString() & Space(Math.Max(0, 25 - Len(Trim(tblsample.Rows(kInx)(KInx2).ToString()))))
                                     Next
                                     Try
                                         ' The formatted timestamp is 19 characters, so Space(6)
@@ -218,13 +218,13 @@ Public Class DCS_FTP_Service
                                     Try
                                         ' Step (3): the timestamp of this row becomes the next
                                         ' pass's LastDateTime. If this call throws, the error is
-                                        ' ignored and the stored timestamp stays where it was.
+                                        ' logged and the stored timestamp stays where it was.
                                         Dim outx1 As Int64 = Me.DatabaseLayer.usp_Insert_or_update_tblGeneratedFile(TableFileFullPath, DateTimesFile, GeneratedFileName, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"))
                                         If outx1 <> 0 Then
                                             WriteLogs("DatabaseLayer.usp_Insert_or_update_tblGeneratedFile():" & outx1, "Info")
                                         End If
                                     Catch ex As Exception
-
+                                        WriteLogs("An error occured" & ex.Message, "Error")
                                     End Try
                                 Next
                             End If
@@ -258,10 +258,10 @@ Public Class DCS_FTP_Service
         Dim TableFileFullPath As String = ""
         Dim DateTimesFile As String = ""
         Dim GeneratedFileName As String = ""
+        Dim tblstation As New DataTable
         'syn report
         Try
             Me.DatabaseLayer.GetStationInfo_Load(tblstation)
-            Dim LastDateTime As DateTime = "2021/06/01 00:00:00"
             For jInx As Int32 = 0 To tblstation.Rows.Count - 1
                 WriteLogs("------------------------------Report-synop---------------------------------------", "debug")
                 WriteLogs("WMOCode:" & tblstation.Rows(jInx)("WMOCode") & "Station Name:" & tblstation.Rows(jInx)("StationName"), "Info")
@@ -269,6 +269,7 @@ Public Class DCS_FTP_Service
                 Me.DatabaseLayer.tbltransmissionSelect_All(tblTrans, tblstation.Rows(jInx)("WMOCode"))
                 For ijnx As Int32 = 0 To tblTrans.Rows.Count - 1
                     If tblTrans.Rows(ijnx)("DataType") = "Reports" Then
+                        Dim LastDateTime As DateTime = "2021/06/01 00:00:00"
                         Dim dtblGeneratedReportFile As New DataTable
                         ' SYNOP and METAR keep separate last timestamps per station and
                         ' transmission, selected by the last argument.
@@ -289,7 +290,7 @@ Public Class DCS_FTP_Service
                                 For kInx As Int32 = 0 To tblreport.Rows.Count - 1
                                     ' Keeps 13 characters, date plus hour, so SYNOP reports go to
                                     ' one file per hour. "yyyy-MM-dd HH" becomes 10 digits.
-                                    Dim FileDateTime As String = Replace(Mid(CStr(tblreport.Rows(kInx)("ReportDateTime")), 1, 13), "/", "")
+                                    Dim FileDateTime As String = Replace(Mid(Format(tblreport.Rows(kInx)("ReportDateTime"), "yyyy/MM/dd HH:mm:ss"), 1, 13), "/", "")
                                     DateTimesFile = tblreport.Rows(kInx)("ReportDateTime").ToString()
                                     FileDateTime = FileDateTime.Replace("-", "")
                                     FileDateTime = FileDateTime.Replace(" ", "")
@@ -332,7 +333,7 @@ Public Class DCS_FTP_Service
                                             WriteLogs("DatabaseLayer.InsertGeneratedFile():" & outx1, "Info")
                                         End If
                                     Catch ex As Exception
-
+                                        WriteLogs("An error occured" & ex.Message, "Error")
                                     End Try
                                 Next
                                 'End Inner loop
@@ -351,7 +352,6 @@ Public Class DCS_FTP_Service
             ' Reloaded so the METAR pass sees the current station list even if the SYNOP block
             ' failed.
             Me.DatabaseLayer.GetStationInfo_Load(tblstation)
-            Dim LastDateTime As DateTime = "2021/06/01 00:00:00"
             For jInx As Int32 = 0 To tblstation.Rows.Count - 1
                 WriteLogs("------------------------------Report metar----------------------------------------", "debug")
                 WriteLogs("WMOCode:" & tblstation.Rows(jInx)("WMOCode") & "Station Name:" & tblstation.Rows(jInx)("StationName"), "Info")
@@ -359,6 +359,7 @@ Public Class DCS_FTP_Service
                 Me.DatabaseLayer.tbltransmissionSelect_All(tblTrans, tblstation.Rows(jInx)("WMOCode"))
                 For ijnx As Int32 = 0 To tblTrans.Rows.Count - 1
                     If tblTrans.Rows(ijnx)("DataType") = "Reports" Then
+                        Dim LastDateTime As DateTime = "2021/06/01 00:00:00"
                         Dim dtblGeneratedReportFile As New DataTable
                         Me.DatabaseLayer.usp_Get_tblGeneratedReportFile(dtblGeneratedReportFile, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"), "METAR")
                         If dtblGeneratedReportFile.Rows.Count > 0 Then
@@ -416,7 +417,7 @@ Public Class DCS_FTP_Service
                                             WriteLogs("DatabaseLayer.InsertGeneratedFile():" & outx1, "Info")
                                         End If
                                     Catch ex As Exception
-
+                                        WriteLogs("An error occured" & ex.Message, "Error")
                                     End Try
                                 Next
                                 'End Inner loop
@@ -441,11 +442,14 @@ Public Class DCS_FTP_Service
         tmrGenerateFileDaily.Enabled = True
     End Sub
     ''' <summary>
-    ''' Runs once per arming; only the sensor generation pass enables it again.
+    ''' Runs once per arming; only the sensor generation pass enables it again. A tick while a pass
+    ''' is still running returns at once and leaves the timer on, so the pass runs after it ends.
     ''' </summary>
     Sub tmrFTPFile_Elapsed() Handles tmrFTPFile.Elapsed
         'reading flag from transmission table
+        If Not Monitor.TryEnter(tmrFTPFile) Then Exit Sub
         tmrFTPFile.Enabled = False
+        Dim tblstation As New DataTable
         Try
             WriteLogs("------------------------------------------FTP-logs---------------------------", "debug")
             Me.DatabaseLayer.GetStationInfo_Load(tblstation)
@@ -492,15 +496,20 @@ Public Class DCS_FTP_Service
                 'End loop until all logs data are uploaded into FTP
             Next
         Catch ex As Exception
+            WriteLogs("An error occured in operation timer" & ex.Message, "Error")
+        Finally
+            Monitor.Exit(tmrFTPFile)
         End Try
         'End FTP for this WMOCode
     End Sub
     ''' <summary>
-    ''' Like the log upload, this runs once per arming and is enabled again only by the report
-    ''' generation pass.
+    ''' Like the log upload, this runs once per arming, is enabled again only by the report
+    ''' generation pass and does not overlap a running pass.
     ''' </summary>
     Sub tmrFTPReportFile_Elapsed() Handles tmrFTPReportFile.Elapsed
+        If Not Monitor.TryEnter(tmrFTPReportFile) Then Exit Sub
         tmrFTPReportFile.Enabled = False
+        Dim tblstation As New DataTable
         Try
             WriteLogs("------------------------------------------FTP-reports---------------------------", "debug")
             Me.DatabaseLayer.GetStationInfo_Load(tblstation)
@@ -537,7 +546,9 @@ Public Class DCS_FTP_Service
                 Next
             Next
         Catch ex As Exception
-
+            WriteLogs("An error occured in operation timer" & ex.Message, "Error")
+        Finally
+            Monitor.Exit(tmrFTPReportFile)
         End Try
 
         'End FTP Report files
@@ -618,36 +629,35 @@ Public Class DCS_FTP_Service
     'for Thread Safe WriteLogs
     Public Sub WriteLogs(ByVal log As String, ByVal LOGTYPENAME As String)
         Dim tmpB As String = ""
-        ' Waits while another caller holds the flag. The Finally below clears it so a failed write
-        ' does not block later calls.
-        Do While busy_logfile : Application.DoEvents() : Loop
+        ' Waits while another caller writes. The Finally below releases it so a failed write does
+        ' not block later calls.
+        Monitor.Enter(LogLock)
         busy_logfile = True
         tmpB = Format(Now, "yyyyMMdd")
-        ' LoggingPath is concatenated directly, so it must end with a backslash. There is one
-        ' folder per day, named yyyyMMdd.
-        If Not Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB) Then
-            Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB)
-        End If
         Try
             Try
-                Dim F1 As StreamWriter
-                F1 = New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB & "\DCS_FTP_Service_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
-                F1.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & log)
-                F1.Close()
+                ' LoggingPath is concatenated directly, so it must end with a backslash. There is
+                ' one folder per day, named yyyyMMdd.
+                If Not Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB) Then
+                    Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB)
+                End If
+                Using F1 As New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB & "\DCS_FTP_Service_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
+                    F1.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & log)
+                End Using
             Catch ex As Exception
-                ' If the log file cannot be written, the error goes to a separate file in the same
-                ' daily folder; a failure there is dropped.
+                ' If the log folder or file cannot be written, the error goes to a separate file in
+                ' the same daily folder; a failure there is dropped.
                 Try
-                    Dim F1 As StreamWriter
-                    F1 = New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB & "\DCS_FTP_Service_Log_Error_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
-                    F1.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & "DCS_FTP_Service:" & ex.Message)
-                    F1.Close()
+                    Using F1 As New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB & "\DCS_FTP_Service_Log_Error_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
+                        F1.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & "DCS_FTP_Service:" & ex.Message)
+                    End Using
                 Catch ex2 As Exception
 
                 End Try
             End Try
         Finally
             busy_logfile = False
+            Monitor.Exit(LogLock)
         End Try
     End Sub
     ''' <summary>

@@ -29,9 +29,10 @@ Public Class clsDataBase
     End Enum
     ''' <summary>
     ''' Set while WriteLogs is writing a file and cleared when it finishes. Other WriteLogs calls on
-    ''' this instance wait on it.
+    ''' this instance wait on LogLock meanwhile.
     ''' </summary>
     Public busy_logfile As Boolean = False
+    Private ReadOnly LogLock As New Object
     Dim CA As New clsConfigAccess
     Const RegPath As String = "Software\Lordabex\AWS\Config"
     Private m_Connection As clsConnection
@@ -969,42 +970,41 @@ Public Class clsDataBase
 
 
     ''' <summary>
-    ''' Callers on this instance wait here while busy_logfile is set. DoEvents keeps the message
-    ''' loop running during the wait. The Finally below clears the flag so the next caller can
-    ''' proceed.
+    ''' Callers on this instance wait here while another one writes. The Finally below releases
+    ''' the lock so the next caller can proceed.
     ''' </summary>
     Public Sub WriteLogs(ByVal log As String, ByVal LOGTYPENAME As String)
         Dim strFilename As String = ""
-        While busy_logfile
-            System.Windows.Forms.Application.DoEvents()
-        End While
+        Threading.Monitor.Enter(LogLock)
         busy_logfile = True
         ' One folder per day named yyyyMMdd, holding a file named with yyyy_MM_dd. A new folder
         ' and file therefore start when the local date changes.
         strFilename = Format(Now, "yyyyMMdd")
-        ' LoggingPath is joined to the folder name with no separator added, so the configured
-        ' value must end with a backslash. A missing folder for the day is created before writing.
-        If IO.Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename) = False Then IO.Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename)
         Try
+            ' LoggingPath is joined to the folder name with no separator added, so the configured
+            ' value must end with a backslash. A missing folder for the day is created before
+            ' writing.
+            If IO.Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename) = False Then IO.Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename)
 
             ' The second argument True opens the file for append, so entries accumulate over the
             ' day. Each line is prefixed with a local timestamp.
-            Dim sw As New IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename & "\DCS_FTP_Service_DB_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
-            sw.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & log)
-            sw.Close()
+            Using sw As New IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename & "\DCS_FTP_Service_DB_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
+                sw.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & log)
+            End Using
         Catch ex As Exception
-            ' If the main log file cannot be written, the exception text goes to a separate
-            ' _Error_ file. Any failure there is dropped so that logging never throws to the
-            ' caller.
+            ' If the folder or the main log file cannot be written, the exception text goes to a
+            ' separate _Error_ file. Any failure there is dropped so that logging never throws to
+            ' the caller.
             Try
-                Dim sw As New IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename & "\DCS_FTP_Service_DB_Error_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
-                sw.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & "AWS_Main_Service:" & ex.Message, "Debug")
-                sw.Close()
+                Using sw As New IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename & "\DCS_FTP_Service_DB_Error_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
+                    sw.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & "AWS_Main_Service:" & ex.Message, "Debug")
+                End Using
             Catch ex2 As Exception
 
             End Try
         Finally
             busy_logfile = False
+            Threading.Monitor.Exit(LogLock)
         End Try
     End Sub
 
@@ -1041,9 +1041,9 @@ Public Class clsDataBase
             ' equal to True. All failures in this method are absorbed, so a logging error never
             ' reaches the caller.
             If CA.GetConfigItem(RegPath, "EVENTLOGSENDER") = True Then
+                Dim cnn As SqlClient.SqlConnection = New SqlClient.SqlConnection()
                 Try
                     Dim cmd As SqlClient.SqlCommand = New SqlClient.SqlCommand()
-                    Dim cnn As SqlClient.SqlConnection = New SqlClient.SqlConnection()
                     cnn.ConnectionString = m_Connection.ConnectionString
                     cmd.Connection = cnn
                     cmd.CommandType = CommandType.StoredProcedure
@@ -1064,7 +1064,9 @@ Public Class clsDataBase
                     cmd.ExecuteNonQuery()
                     cnn.Close()
                 Catch ex As Exception
-
+                    WriteLogs("DB error->usp_tblLogs_Insert:" & ex.Message, "Debug")
+                Finally
+                    cnn.Close()
                 End Try
             Else
 

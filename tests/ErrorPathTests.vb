@@ -40,5 +40,23 @@ Public Class ErrorPathTests
         Assert.Equal(-1, DataLayer.usp_Get_tblGeneratedFile(New DataTable, "10001", "1"))
         Assert.Equal(2, DataLayer.usp_Insert_or_update_tblGeneratedFile(Folder & "/f.txt", Now, "1000120210601", "10001", "1"))
         Assert.Contains("DB error->usp_Get_tblGeneratedFile:", Log())
+        ' A logging folder that can't be made costs the log line only, on every call.
+        CA.SetConfigItem(Config, "LoggingPath", UnwritableFolder())
+        Assert.Equal(-1, DataLayer.usp_Get_tblGeneratedFile(New DataTable, "10001", "1"))
+        Assert.Equal(-1, DataLayer.usp_Get_tblGeneratedFile(New DataTable, "10001", "1"))
+    End Sub
+
+    Function UnwritableFolder() As String
+        File.WriteAllText(Folder & "/file", "")
+        Return Folder & "/file/Logs\"
+    End Function
+
+    <Fact>
+    Public Sub ServiceStartsAndWritesFilesWhenItsLogFolderCannotBeMade()
+        Transmission(1, "Logs")
+        Samples("2021-06-01 06:00")
+        CA.SetConfigItem(Config, "LoggingPath", UnwritableFolder())
+        Assert.True(Task.Run(AddressOf ServiceAfterTenMinutePass).Wait(60000))
+        Assert.True(File.Exists(Folder & "/LocalLogs/10001_10Minute_20210601.txt"))
     End Sub
 End Class

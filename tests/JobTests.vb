@@ -36,13 +36,29 @@ Public Class JobTests
         Dim Day1() As String = {Header, Columns("10001", "2021/06/01 06:00:00", "20.5", "40"), Columns("10001", "2021/06/01 06:10:00", "20.5", "40")}
         Assert.Equal(Day1, LocalFile("10001_10Minute_20210601.txt"))
         Assert.Equal({Header, Columns("10001", "2021/06/02 06:00:00", "20.5", "40")}, LocalFile("10001_10Minute_20210602.txt"))
+        Assert.DoesNotContain("Password", Log())
         StopDatabase()
         Samples("2021-06-02 06:10")
+        ' A second station with no generated-file record yet starts from the first default time.
+        Db.Tables("tblStations").Rows.Add("10002", "Second", "SECO", "Lordabex")
+        Db.Tables("tblTransmission").Rows.Add(3, "10002", "Logs", "127.0.0.1", 21, "dcs", "dcs-ftp")
+        Db.Tables("tblSensors").Rows.Add(4, "10002", "Temperature", False)
+        Db.Tables("tblSamplings").Rows.Add("10002", 4, New DateTime(2021, 6, 1, 6, 0, 0), 21.5)
         StartDatabase()
         Service.tmrGenerateFile_Elapsed()
         Service.Halt()
         Assert.Equal(Day1, LocalFile("10001_10Minute_20210601.txt"))
         Assert.Equal({Header, Columns("10001", "2021/06/02 06:00:00", "20.5", "40"), Columns("10001", "2021/06/02 06:10:00", "20.5", "40")}, LocalFile("10001_10Minute_20210602.txt"))
+        Assert.Equal({Columns("WMOCode", "DateTimes", "Temperature"), Columns("10002", "2021/06/01 06:00:00", "21.5")}, LocalFile("10002_10Minute_20210601.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TenMinuteFieldsLongerThan25CharactersAreWrittenUnpadded()
+        Transmission(1, "Logs")
+        Db.Tables("tblSensors").Rows.Add(1, "10001", "SoilTemperatureAt50cmDepth", False)
+        Db.Tables("tblSamplings").Rows.Add("10001", 1, New DateTime(2021, 6, 1, 6, 0, 0), 12.5)
+        ServiceAfterTenMinutePass()
+        Assert.Equal({Columns("WMOCode", "DateTimes") & "SoilTemperatureAt50cmDepth", Columns("10001", "2021/06/01 06:00:00", "12.5")}, LocalFile("10001_10Minute_20210601.txt"))
     End Sub
 
     <Fact>
@@ -51,6 +67,7 @@ Public Class JobTests
         Report("2021-06-01 06:00", "AAXX 01061", "SYNOP")
         Report("2021-06-01 06:30", "AAXX 01062", "SYNOP")
         Report("2021-06-01 09:00", "AAXX 01091", "SYNOP")
+        Report("2021-06-02 00:00", "AAXX 02001", "SYNOP")
         StartDatabase()
         Dim Service As TestService = StartService()
         Service.tmrGenerateReportFile_Elapsed()
@@ -59,6 +76,7 @@ Public Class JobTests
         Service.Halt()
         Assert.Equal({"AAXX 01061", "AAXX 01062"}, LocalFile("SYNOP_10001_TEST_2021060106.SYN"))
         Assert.Equal({"AAXX 01091"}, LocalFile("SYNOP_10001_TEST_2021060109.SYN"))
+        Assert.Equal({"AAXX 02001"}, LocalFile("SYNOP_10001_TEST_2021060200.SYN"))
     End Sub
 
     <Fact>
@@ -99,6 +117,17 @@ Public Class JobTests
         Service.tmrFTPFile_Elapsed()
         Assert.Equal(3, File.ReadAllLines(Folder & "/ftp/10001_10Minute_20210601.txt").Length)
         Assert.Equal(0, Service.DatabaseLayer.usp_Get_tblGeneratedFile_FTP(New DataTable, "10001", "1"))
+    End Sub
+
+    <Fact>
+    Public Sub LogUploadTickDuringARunningPassUploadsNoFileTwice()
+        Transmission(1, "Logs")
+        Samples(Enumerable.Range(1, 9).Select(Function(Day) "2021-06-0" & Day & " 06:00").ToArray())
+        Dim Service As TestService = ServiceAfterTenMinutePass()
+        Dim Passes() As Threading.Thread = {New Threading.Thread(AddressOf Service.tmrFTPFile_Elapsed), New Threading.Thread(AddressOf Service.tmrFTPFile_Elapsed)}
+        Array.ForEach(Passes, Sub(Pass) Pass.Start())
+        Array.ForEach(Passes, Sub(Pass) Pass.Join())
+        Assert.Equal(9, Text.RegularExpressions.Regex.Matches(Log(), "has been upload into").Count)
     End Sub
 
     <Fact>

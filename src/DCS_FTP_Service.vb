@@ -35,11 +35,6 @@ Public Class DCS_FTP_Service
     Dim inx_Online, inx_Logs, inx_Synop, inx_Metar, inx_Climat As Long
     Private ServerIP As String
     Private ServerPort As String
-    ''' <summary>
-    ''' The timer handlers run on pool threads at the same time, so each loads the stations into a
-    ''' local table of this name instead.
-    ''' </summary>
-    Dim tblstation As New DataTable
     Private components As System.ComponentModel.IContainer
 
     Sub New()

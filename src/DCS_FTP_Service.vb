@@ -191,8 +191,8 @@ Public Class DCS_FTP_Service
                                         If HeaderLine <> "" Then
                                             Fl.WriteLine(HeaderLine)
                                         End If
-                                    Catch fEx As Exception
-                                        WriteLogs("An error" & fEx.Message, "Error")
+                                    Catch ex As Exception
+                                        WriteLogs("An error" & ex.Message, "Error")
                                     End Try
                                     HeaderLine = ""
                                     Dim BodyLine As String = ""
@@ -204,8 +204,8 @@ Public Class DCS_FTP_Service
                                         ' pads it to 25; a 5-character WMOCode plus Space(20) also
                                         ' gives 25.
                                         Fl.WriteLine(tblstation.Rows(jInx)("WMOCode") & Space(20) & Format(tblsample.Rows(kInx)("DateTimes"), "yyyy/MM/dd HH:mm:ss") & Space(25 - Len(Trim(Format(tblsample.Rows(kInx)("DateTimes"), "yyyy/MM/dd HH:mm:ss")))) & BodyLine)
-                                    Catch fE2xx As Exception
-                                        WriteLogs("An error*" & fE2xx.Message, "Error")
+                                    Catch ex As Exception
+                                        WriteLogs("An error*" & ex.Message, "Error")
                                     End Try
                                     Fl.Close()
                                     'update generated file informations for next LastDateTime of new file generation
@@ -214,9 +214,9 @@ Public Class DCS_FTP_Service
                                         ' Step (3): the timestamp of this row becomes the next
                                         ' pass's LastDateTime. If this call throws, the error is
                                         ' logged and the stored timestamp stays where it was.
-                                        Dim outx1 As Int64 = Me.DatabaseLayer.usp_Insert_or_update_tblGeneratedFile(TableFileFullPath, DateTimesFile, GeneratedFileName, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"))
-                                        If outx1 <> 0 Then
-                                            WriteLogs("DatabaseLayer.usp_Insert_or_update_tblGeneratedFile():" & outx1, "Info")
+                                        Dim ReturnCode As Int64 = Me.DatabaseLayer.usp_Insert_or_update_tblGeneratedFile(TableFileFullPath, DateTimesFile, GeneratedFileName, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"))
+                                        If ReturnCode <> 0 Then
+                                            WriteLogs("DatabaseLayer.usp_Insert_or_update_tblGeneratedFile():" & ReturnCode, "Info")
                                         End If
                                     Catch ex As Exception
                                         WriteLogs("An error occured" & ex.Message, "Error")
@@ -323,9 +323,9 @@ Public Class DCS_FTP_Service
                                     Fl.WriteLine(LineBuff)
                                     Fl.Close()
                                     Try
-                                        Dim outx1 As Int64 = Me.DatabaseLayer.usp_Insert_or_Update_tblGeneratedReportFile(TableFileFullPath, DateTimesFile, GeneratedFileName, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"), "SYNOP")
-                                        If outx1 <> 0 Then
-                                            WriteLogs("DatabaseLayer.InsertGeneratedFile():" & outx1, "Info")
+                                        Dim ReturnCode As Int64 = Me.DatabaseLayer.usp_Insert_or_Update_tblGeneratedReportFile(TableFileFullPath, DateTimesFile, GeneratedFileName, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"), "SYNOP")
+                                        If ReturnCode <> 0 Then
+                                            WriteLogs("DatabaseLayer.InsertGeneratedFile():" & ReturnCode, "Info")
                                         End If
                                     Catch ex As Exception
                                         WriteLogs("An error occured" & ex.Message, "Error")
@@ -407,9 +407,9 @@ Public Class DCS_FTP_Service
                                     Fl.WriteLine(LineBuff)
                                     Fl.Close()
                                     Try
-                                        Dim outx1 As Int64 = Me.DatabaseLayer.usp_Insert_or_Update_tblGeneratedReportFile(TableFileFullPath, DateTimesFile, GeneratedFileName, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"), "METAR")
-                                        If outx1 <> 0 Then
-                                            WriteLogs("DatabaseLayer.InsertGeneratedFile():" & outx1, "Info")
+                                        Dim ReturnCode As Int64 = Me.DatabaseLayer.usp_Insert_or_Update_tblGeneratedReportFile(TableFileFullPath, DateTimesFile, GeneratedFileName, tblstation.Rows(jInx)("WMOCode"), tblTrans.Rows(ijnx)("TransmissionID"), "METAR")
+                                        If ReturnCode <> 0 Then
+                                            WriteLogs("DatabaseLayer.InsertGeneratedFile():" & ReturnCode, "Info")
                                         End If
                                     Catch ex As Exception
                                         WriteLogs("An error occured" & ex.Message, "Error")
@@ -466,20 +466,20 @@ Public Class DCS_FTP_Service
                             If dtblGeneratedFile.Rows.Count > 0 Then
                                 'If there is any Logs message that must be send
                                 For kInx As Int32 = 0 To dtblGeneratedFile.Rows.Count - 1
-                                    Dim SplieFilePath As String()
-                                    SplieFilePath = Split(dtblGeneratedFile.Rows(kInx)("GeneratedFileName"), "\")
+                                    Dim SplitFilePath As String()
+                                    SplitFilePath = Split(dtblGeneratedFile.Rows(kInx)("GeneratedFileName"), "\")
                                     ' UploadFile below runs with no UI and a timeout of 100000 ms,
                                     ' i.e. 100 s.
                                     WriteLogs(dtblGeneratedFile.Rows(kInx)("GeneratedFileName") & " try upload into " & tblTrans.Rows(jInx)("IP") & "/" & " " & tblTrans.Rows(jInx)("FTPUsername").ToString(), "Info")
                                     'upload files
-                                    My.Computer.Network.UploadFile(dtblGeneratedFile.Rows(kInx)("GeneratedFileName"), "ftp://" & tblTrans.Rows(jInx)("IP") & "/" & SplieFilePath(SplieFilePath.Count - 1), tblTrans.Rows(jInx)("FTPUsername").ToString(), tblTrans.Rows(jInx)("FTPPassword").ToString(), False, 100000)
+                                    My.Computer.Network.UploadFile(dtblGeneratedFile.Rows(kInx)("GeneratedFileName"), "ftp://" & tblTrans.Rows(jInx)("IP") & "/" & SplitFilePath(SplitFilePath.Count - 1), tblTrans.Rows(jInx)("FTPUsername").ToString(), tblTrans.Rows(jInx)("FTPPassword").ToString(), False, 100000)
                                     ' A file is marked as sent only after UploadFile returns. An
                                     ' exception skips the marking and the remaining files of this
                                     ' transmission, leaving them unsent for the next pass.
                                     WriteLogs(dtblGeneratedFile.Rows(kInx)("GeneratedFileName") & " has been upload into " & tblTrans.Rows(jInx)("IP") & "/" & " " & tblTrans.Rows(jInx)("FTPUsername").ToString(), "Info")
                                     'upoad file
-                                    Dim outx33 As Int64 = Me.DatabaseLayer.usp_Update_tblGeneratedFile_sent(dtblGeneratedFile.Rows(kInx)("GeneratedFileID"))
-                                    WriteLogs("DatabaseLayer.usp_Update_tblGeneratedFile:" & dtblGeneratedFile.Rows(kInx)("GeneratedFileID") & " " & outx33, "Info")
+                                    Dim ReturnCode As Int64 = Me.DatabaseLayer.usp_Update_tblGeneratedFile_sent(dtblGeneratedFile.Rows(kInx)("GeneratedFileID"))
+                                    WriteLogs("DatabaseLayer.usp_Update_tblGeneratedFile:" & dtblGeneratedFile.Rows(kInx)("GeneratedFileID") & " " & ReturnCode, "Info")
                                 Next
                                 'End inner loop until Array
                             End If
@@ -523,14 +523,14 @@ Public Class DCS_FTP_Service
                                 ' an exception leaves it and the rest of this list for the next
                                 ' pass.
                                 For kInx As Int32 = 0 To dtblGeneratedReportFile.Rows.Count - 1
-                                    Dim SplieFilePath As String()
-                                    SplieFilePath = Split(dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileName"), "\")
+                                    Dim SplitFilePath As String()
+                                    SplitFilePath = Split(dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileName"), "\")
                                     'upload files
-                                    My.Computer.Network.UploadFile(dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileName"), "ftp://" & tblTrans.Rows(jInx)("IP") & "/" & SplieFilePath(SplieFilePath.Count - 1), tblTrans.Rows(jInx)("FTPUsername").ToString(), tblTrans.Rows(jInx)("FTPPassword").ToString(), False, 100000)
+                                    My.Computer.Network.UploadFile(dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileName"), "ftp://" & tblTrans.Rows(jInx)("IP") & "/" & SplitFilePath(SplitFilePath.Count - 1), tblTrans.Rows(jInx)("FTPUsername").ToString(), tblTrans.Rows(jInx)("FTPPassword").ToString(), False, 100000)
                                     WriteLogs(dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileName") & " has been upload into " & tblTrans.Rows(jInx)("IP") & "/" & " " & tblTrans.Rows(jInx)("FTPUsername").ToString(), "Info")
                                     'upoad file
-                                    Dim outx33 As Int64 = Me.DatabaseLayer.usp_Update_tblGeneratedReportFile_sent(dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileID"))
-                                    WriteLogs("DatabaseLayer.usp_Update_tblGeneratedFile_sent:" & dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileID") & " " & outx33, "Info")
+                                    Dim ReturnCode As Int64 = Me.DatabaseLayer.usp_Update_tblGeneratedReportFile_sent(dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileID"))
+                                    WriteLogs("DatabaseLayer.usp_Update_tblGeneratedFile_sent:" & dtblGeneratedReportFile.Rows(kInx)("GeneratedReportFileID") & " " & ReturnCode, "Info")
                                 Next
                                 'End loop until array
                             End If
@@ -550,7 +550,7 @@ Public Class DCS_FTP_Service
     End Sub
 
 
-#Region "xxxxxxxxxxxxxxxxx"
+#Region "Helpers"
 
 
     ''' <summary>
@@ -571,26 +571,26 @@ Public Class DCS_FTP_Service
     ''' </summary>
     Sub UpdateCheckListReg(ByVal AppName As String, ByVal ver As String)
         Try
-            Dim tmpx As String = ""
-            Dim tmp2() As String
-            Dim Regss As String = ""
-            tmpx = CA.GetConfigItem(RegPath, "UpdateCheckListReg")
-            If tmpx <> "" Then
-                tmp2 = Split(tmpx, "|")
-                For Fx As Int32 = 0 To tmp2.Count - 1
-                    If tmp2(Fx) <> "" Then
-                        If tmp2(Fx).Contains(AppName) Then
-                            tmp2(Fx) = AppName & ":" & ver
+            Dim CheckList As String = ""
+            Dim Entries() As String
+            Dim NewList As String = ""
+            CheckList = CA.GetConfigItem(RegPath, "UpdateCheckListReg")
+            If CheckList <> "" Then
+                Entries = Split(CheckList, "|")
+                For Fx As Int32 = 0 To Entries.Count - 1
+                    If Entries(Fx) <> "" Then
+                        If Entries(Fx).Contains(AppName) Then
+                            Entries(Fx) = AppName & ":" & ver
                         End If
                         If Fx = 0 Then
-                            Regss = Regss & tmp2(Fx)
+                            NewList = NewList & Entries(Fx)
                         Else
-                            Regss = Regss & "|" & tmp2(Fx)
+                            NewList = NewList & "|" & Entries(Fx)
                         End If
                     End If
                 Next
 
-                SetRegKey(RegPath, "UpdateCheckListReg", Regss)
+                SetRegKey(RegPath, "UpdateCheckListReg", NewList)
             Else
                 'First Time added to reg
                 SetRegKey(RegPath, "UpdateCheckListReg", AppName & ":" & ver)
@@ -623,27 +623,27 @@ Public Class DCS_FTP_Service
     End Sub
     'for Thread Safe WriteLogs
     Public Sub WriteLogs(ByVal log As String, ByVal LOGTYPENAME As String)
-        Dim tmpB As String = ""
+        Dim DayFolder As String = ""
         ' Waits while another caller writes. The Finally below releases it so a failed write does
         ' not block later calls.
         Monitor.Enter(LogLock)
         busy_logfile = True
-        tmpB = Format(Now, "yyyyMMdd")
+        DayFolder = Format(Now, "yyyyMMdd")
         Try
             Try
                 ' LoggingPath is concatenated directly, so it must end with a backslash. There is
                 ' one folder per day, named yyyyMMdd.
-                If Not Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB) Then
-                    Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB)
+                If Not Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder) Then
+                    Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder)
                 End If
-                Using F1 As New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB & "\DCS_FTP_Service_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
+                Using F1 As New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder & "\DCS_FTP_Service_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
                     F1.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & log)
                 End Using
             Catch ex As Exception
                 ' If the log folder or file cannot be written, the error goes to a separate file in
                 ' the same daily folder; a failure there is dropped.
                 Try
-                    Using F1 As New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & tmpB & "\DCS_FTP_Service_Log_Error_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
+                    Using F1 As New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder & "\DCS_FTP_Service_Log_Error_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
                         F1.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & "DCS_FTP_Service:" & ex.Message)
                     End Using
                 Catch ex2 As Exception

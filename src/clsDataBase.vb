@@ -974,21 +974,21 @@ Public Class clsDataBase
     ''' the lock so the next caller can proceed.
     ''' </summary>
     Public Sub WriteLogs(ByVal log As String, ByVal LOGTYPENAME As String)
-        Dim strFilename As String = ""
+        Dim DayFolder As String = ""
         Threading.Monitor.Enter(LogLock)
         busy_logfile = True
         ' One folder per day named yyyyMMdd, holding a file named with yyyy_MM_dd. A new folder
         ' and file therefore start when the local date changes.
-        strFilename = Format(Now, "yyyyMMdd")
+        DayFolder = Format(Now, "yyyyMMdd")
         Try
             ' LoggingPath is joined to the folder name with no separator added, so the configured
             ' value must end with a backslash. A missing folder for the day is created before
             ' writing.
-            If IO.Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename) = False Then IO.Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename)
+            If IO.Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder) = False Then IO.Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder)
 
             ' The second argument True opens the file for append, so entries accumulate over the
             ' day. Each line is prefixed with a local timestamp.
-            Using sw As New IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename & "\DCS_FTP_Service_DB_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
+            Using sw As New IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder & "\DCS_FTP_Service_DB_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
                 sw.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & log)
             End Using
         Catch ex As Exception
@@ -996,7 +996,7 @@ Public Class clsDataBase
             ' separate _Error_ file. Any failure there is dropped so that logging never throws to
             ' the caller.
             Try
-                Using sw As New IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & strFilename & "\DCS_FTP_Service_DB_Error_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
+                Using sw As New IO.StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder & "\DCS_FTP_Service_DB_Error_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
                     sw.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & "AWS_Main_Service:" & ex.Message, "Debug")
                 End Using
             Catch ex2 As Exception

@@ -78,7 +78,7 @@ Public MustInherit Class ServiceTest
         Server.BeginOutputReadLine()
         Server.BeginErrorReadLine()
         Servers.Add(Server)
-        For Try_ As Integer = 1 To 100
+        For Attempt As Integer = 1 To 100
             Try
                 Call New Net.Sockets.TcpClient("127.0.0.1", ListensOn).Close()
                 Return Server

@@ -60,7 +60,7 @@ Public Class DCS_FTP_Service
             CI.DateTimeFormat = DTI
             Application.CurrentCulture = CI
             System.Threading.Thread.CurrentThread.CurrentCulture = CI
-            CA.SetConfigItem("Software\Lordabex\AWS\Config\Versions", "DCS_FTP_Service.exe", ManualVer & "|" & My.Application.Info.DirectoryPath & "\")
+            CA.SetConfigItem(RegPath & "\Versions", "DCS_FTP_Service.exe", ManualVer & "|" & My.Application.Info.DirectoryPath & "\")
             WriteLogs("Start DCS_FTP_Service in Ver:" & ManualVer, "Info")
             WriteLogs("LocalLogs:" & CA.GetConfigItem(RegPath, "LocalLogs"), "Info")
             DatabaseLayer = New clsDataBase(CA.GetConfigItem(RegPath, "OBSDBConnectionString"))
@@ -164,14 +164,12 @@ Public Class DCS_FTP_Service
                                         Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LocalLogs"))
                                         WriteLogs("CreateDirectory:" & CA.GetConfigItem(RegPath, "LocalLogs"), "Info")
                                     End If
-                                    Dim FileName As String = TableFileFullPath
-                                    Dim TargetFolder As String = CStr(CA.GetConfigItem(RegPath, "LocalLogs"))
-                                    Dim FileNameOnly As String = Path.GetFileName(FileName)
+                                    Dim TargetFolder As String = CA.GetConfigItem(RegPath, "LocalLogs")
+                                    Dim FileNameOnly As String = Path.GetFileName(TableFileFullPath)
                                     Dim TargetFileName As String = Path.Combine(TargetFolder, FileNameOnly)
                                     ' The header is built only when the file does not exist yet,
                                     ' so rows appended later in the day share the first header.
-                                    If File.Exists(TargetFileName) Then
-                                    Else
+                                    If Not File.Exists(TargetFileName) Then
                                         'build header
                                         Dim LFields As String = ""
                                         ' Column 0 is left out here and in the body; the station
@@ -179,7 +177,7 @@ Public Class DCS_FTP_Service
                                         ' instead. Every field is padded to 25 characters; a name
                                         ' or value longer than that is written whole, unpadded.
                                         For LInx As Int32 = 1 To tblsample.Columns.Count - 1
-                                            LFields = LFields & tblsample.Columns(LInx).ColumnName.ToString() & Space(Math.Max(0, 25 - Len(tblsample.Columns(LInx).ColumnName.ToString())))
+                                            LFields = LFields & tblsample.Columns(LInx).ColumnName & Space(Math.Max(0, 25 - Len(tblsample.Columns(LInx).ColumnName)))
                                         Next
                                         ' 7 + 18 and 9 + 16 make the first two header fields 25
                                         ' characters each, matching the data columns.
@@ -194,7 +192,6 @@ Public Class DCS_FTP_Service
                                     Catch ex As Exception
                                         WriteLogs("An error" & ex.Message, "Error")
                                     End Try
-                                    HeaderLine = ""
                                     Dim BodyLine As String = ""
                                     For KInx2 As Int32 = 1 To tblsample.Columns.Count - 1
                                         BodyLine = BodyLine & tblsample.Rows(kInx)(KInx2).ToString() & Space(Math.Max(0, 25 - Len(Trim(tblsample.Rows(kInx)(KInx2).ToString()))))
@@ -284,7 +281,7 @@ Public Class DCS_FTP_Service
                                 '--- GENERATE FILE DATA IN TXT
                                 For kInx As Int32 = 0 To tblreport.Rows.Count - 1
                                     ' Keeps 13 characters, date plus hour, so SYNOP reports go to
-                                    ' one file per hour. "yyyy-MM-dd HH" becomes 10 digits.
+                                    ' one file per hour. "yyyy/MM/dd HH" becomes 10 digits.
                                     Dim FileDateTime As String = Replace(Mid(Format(tblreport.Rows(kInx)("ReportDateTime"), "yyyy/MM/dd HH:mm:ss"), 1, 13), "/", "")
                                     DateTimesFile = tblreport.Rows(kInx)("ReportDateTime").ToString()
                                     FileDateTime = FileDateTime.Replace("-", "")
@@ -294,30 +291,17 @@ Public Class DCS_FTP_Service
                                     ' The file name carries the station code, IKAOCode and the
                                     ' hour, with the .SYN extension.
                                     TableFileFullPath = CA.GetConfigItem(RegPath, "LocalLogs") & "SYNOP_" & tblstation.Rows(jInx)("WMOCode") & "_" & tblstation.Rows(jInx)("IKAOCode") & "_" & FileDateTime & ".SYN"
-                                    Dim HeaderLine As String = ""
                                     If Not Directory.Exists(CA.GetConfigItem(RegPath, "LocalLogs")) Then
                                         Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LocalLogs"))
                                         WriteLogs("CreateDirectory:" & CA.GetConfigItem(RegPath, "LocalLogs"), "Info")
                                     End If
-                                    Dim FileName As String = TableFileFullPath
-                                    Dim TargetFolder As String = CStr(CA.GetConfigItem(RegPath, "LocalLogs"))
-                                    Dim FileNameOnly As String = Path.GetFileName(FileName)
-                                    Dim TargetFileName As String = Path.Combine(TargetFolder, FileNameOnly)
-                                    If File.Exists(TargetFileName) Then
-                                    Else
-                                    End If
                                     Dim Fl As New StreamWriter(TableFileFullPath, True)
                                     Dim LineBuff As String = ""
-                                    If HeaderLine <> "" Then
-                                        Fl.WriteLine(HeaderLine)
-                                    End If
-                                    HeaderLine = ""
                                     ' Only the ReportContent column is written, one line per
                                     ' report; columns 0 and 1 are never read.
                                     For KInx2 As Int32 = 2 To tblreport.Columns.Count - 1
                                         If tblreport.Columns(KInx2).ColumnName = "ReportContent" Then
                                             LineBuff = LineBuff & (tblreport.Rows(kInx)(KInx2).ToString())
-                                        Else
                                         End If
                                     Next
                                     Fl.WriteLine(LineBuff)
@@ -380,28 +364,15 @@ Public Class DCS_FTP_Service
                                     FileDateTime = FileDateTime.Replace(":", "")
                                     GeneratedFileName = tblstation.Rows(jInx)("WMOCode") & FileDateTime
                                     TableFileFullPath = CA.GetConfigItem(RegPath, "LocalLogs") & "METAR_" & tblstation.Rows(jInx)("WMOCode") & "_" & tblstation.Rows(jInx)("IKAOCode") & "_" & FileDateTime & ".MET"
-                                    Dim HeaderLine As String = ""
                                     If Not Directory.Exists(CA.GetConfigItem(RegPath, "LocalLogs")) Then
                                         Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LocalLogs"))
                                         WriteLogs("CreateDirectory:" & CA.GetConfigItem(RegPath, "LocalLogs"), "Info")
                                     End If
-                                    Dim FileName As String = TableFileFullPath
-                                    Dim TargetFolder As String = CStr(CA.GetConfigItem(RegPath, "LocalLogs"))
-                                    Dim FileNameOnly As String = Path.GetFileName(FileName)
-                                    Dim TargetFileName As String = Path.Combine(TargetFolder, FileNameOnly)
-                                    If File.Exists(TargetFileName) Then
-                                    Else
-                                    End If
                                     Dim Fl As New StreamWriter(TableFileFullPath, True)
                                     Dim LineBuff As String = ""
-                                    If HeaderLine <> "" Then
-                                        Fl.WriteLine(HeaderLine)
-                                    End If
-                                    HeaderLine = ""
                                     For KInx2 As Int32 = 2 To tblreportmet.Columns.Count - 1
                                         If tblreportmet.Columns(KInx2).ColumnName = "ReportContent" Then
                                             LineBuff = LineBuff & (tblreportmet.Rows(kInx)(KInx2).ToString())
-                                        Else
                                         End If
                                     Next
                                     Fl.WriteLine(LineBuff)
@@ -636,14 +607,14 @@ Public Class DCS_FTP_Service
                 If Not Directory.Exists(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder) Then
                     Directory.CreateDirectory(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder)
                 End If
-                Using F1 As New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder & "\DCS_FTP_Service_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
+                Using F1 As New StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder & "\DCS_FTP_Service_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
                     F1.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & log)
                 End Using
             Catch ex As Exception
                 ' If the log folder or file cannot be written, the error goes to a separate file in
                 ' the same daily folder; a failure there is dropped.
                 Try
-                    Using F1 As New StreamWriter(CStr(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder & "\DCS_FTP_Service_Log_Error_" & Format(Now, "yyyy_MM_dd") & ".txt"), True)
+                    Using F1 As New StreamWriter(CA.GetConfigItem(RegPath, "LoggingPath") & DayFolder & "\DCS_FTP_Service_Log_Error_" & Format(Now, "yyyy_MM_dd") & ".txt", True)
                         F1.WriteLine(Format(Now, "yyyy/MM/dd HH:mm:ss") & ":" & "DCS_FTP_Service:" & ex.Message)
                     End Using
                 Catch ex2 As Exception

@@ -149,15 +149,12 @@ Public Class clsDataBase
         cmd.Connection = cnn
         cmd.CommandType = CommandType.StoredProcedure
         SqlDataAdapter1.SelectCommand = cmd
-        SqlDataAdapter1.SelectCommand = cmd
-        DatasetStudy = New DataSet
         Try
             cmd.CommandText = "usp_tblSensorTypes_SelectAll"
             SqlDataAdapter1.Fill(DatasetStudy, "usp_tblSensorTypes_SelectAll")
             tblSensors = DatasetStudy.Tables("usp_tblSensorTypes_SelectAll")
         Catch ex As Exception
             WriteLogs("DB error->usp_tblSensorTypes_SelectAll:" & ex.Message, "Debug")
-        Finally
         End Try
     End Sub
     ''' <summary>
@@ -924,7 +921,6 @@ Public Class clsDataBase
         Try
             cnn.Open()
             For i As Integer = 0 To tblReports.Rows.Count - 1
-                Dim dr As DataRow = tblReports.Rows(i)
                 Try
                     cmd.CommandText = "usp_tblReports_Sent_Update"
                     cmd.Parameters.Clear()
@@ -937,7 +933,6 @@ Public Class clsDataBase
                     cnn.Close()
                     Return 1
                 End Try
-                dr = Nothing
             Next
             Return 0
         Catch ex As Exception
@@ -954,8 +949,7 @@ Public Class clsDataBase
     ''' </summary>
     Public Property ConnectionString()
         Get
-            ConnectionString = m_Connection.ConnectionString
-            Return ConnectionString
+            Return m_Connection.ConnectionString
         End Get
         Set(ByVal Value)
         End Set
@@ -963,8 +957,7 @@ Public Class clsDataBase
 
     Public ReadOnly Property ServerName()
         Get
-            ServerName = m_Connection.ServerName
-            Return ServerName
+            Return m_Connection.ServerName
         End Get
     End Property
 
